@@ -1052,7 +1052,7 @@ ErrorHandler:
         ' Mode 1 interpolates pressure at evenly spaced flows; mode 2 interpolates flow at evenly
         ' spaced pressures.
         If ShowInterpolationLineType = 1 Then
-            LBBF = modInterpolate.Interpolate(FlowVals, PresVals, NewFlowVals, NewPresVals) 'Returns nonzero if error or out of bounds (extrapolating)
+            LBBF = modInterpolate.Interpolate(FlowVals, PresVals, NewFlowVals, NewPresVals) 'Returns nonzero if there are fewer than two distinct X
         ElseIf ShowInterpolationLineType = 2 Then
             LBBF = modInterpolate.Interpolate(PresVals, FlowVals, NewPresVals, NewFlowVals)
         Else
