@@ -377,7 +377,7 @@ ErrorHandler:
         If Errors(8).Current Then Errors(8).Current = False
 
         Select Case Variable.Tag
-            Case "PresDataRF", "MoleFlowDataRF", "MassFlowDataRF", "IVFlowDataRF", "ShowInterpolationLineEnum"
+            Case "PresDataRF", "MoleFlowDataRF", "MassFlowDataRF", "IVFlowDataRF", "ShowInterpolationLineEnum", "PressureOffset"
                 SetupPQDataArrays()
                 hyContainer.TriggerSolver()
             Case "FlowMultiplier"
@@ -821,7 +821,8 @@ ErrorHandler:
     ''' Moves the flow values last loaded into the FlowVals field into the column of the newly
     ''' selected flow type and erases the other two, so only one flow column holds data. The numbers
     ''' are copied unchanged, with no conversion between flow bases, and the column length follows
-    ''' the pressure column.
+    ''' the pressure column. The working arrays may have been re-sorted since they were loaded, so
+    ''' when the table is complete the pressures are written back beside their flows.
     ''' </summary>
     Private Sub SwitchFlowType()
         'This will erase the FlowTypeEnum RF and set current values
@@ -844,6 +845,7 @@ ErrorHandler:
                 IVFlowDataRF.SetBounds(Size + 1, 0, 0)
                 IVFlowDataRF.Values = FlowVals
         End Select
+        If Not Errors(4).Current Then PresDataRF.Values = PresVals
     End Sub
 
     ''' <summary>

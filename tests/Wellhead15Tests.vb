@@ -221,4 +221,19 @@ Public Class Wellhead15Tests
             Assert.Equal(Math.Max(0, 100 - 0.01 * Q(i) ^ 2), P(i), 9)
         Next
     End Sub
+
+    <Fact>
+    Public Sub PressureOffsetAloneMovesCurveAndSolves()
+        Run(Pressures, Flows, Connect, "set FeedStream.IdealLiquidVolumeFlow 25", "set PressureOffset 5")
+        Assert.Equal({105.0, 85.0, 65.0, 45.0}, Vals("PresOffsetCurve"))
+        Assert.Equal(75, Stream("ProdStream").Pressure.Value, 9)
+    End Sub
+
+    <Fact>
+    Public Sub SwitchingFlowBasisKeepsPairs()
+        Run("set PresDataRF 100 80 60", "set IVFlowDataRF 10 20 30", Connect, "set ProdStream.Pressure 70", "set FlowTypeEnum 0")
+        Dim Pairs = Vals("PresDataRF").Zip(Vals("MoleFlowDataRF")).OrderBy(Function(Pair) Pair.First)
+        Assert.Equal({(60.0, 30.0), (80.0, 20.0), (100.0, 10.0)}, Pairs)
+        Assert.Equal("Mole Flow", Host.Container.Plots("ThePlot").AxisLabels(HAxisType_enum.hatXAxis))
+    End Sub
 End Class
