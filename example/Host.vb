@@ -36,14 +36,13 @@ Public Module Host
             Case "set"
                 If Tag.Contains("."c) Then
                     ' A stream value: specified by the user, or erased with no number.
-                    Dim Stream As ProcessStream = Container.FindVariable(Tag.Split("."c)(0)).Variable.Object
-                    Dim Value As RealVariable = CallByName(Stream, Tag.Split("."c)(1), CallType.Get)
+                    Dim Names() As String = Tag.Split("."c)
+                    Dim Value As RealVariable = CallByName(Container.FindVariable(Names(0)).Variable.Object, Names(1), CallType.Get)
                     Value.IsCalculated = False
-                    Value.Erase()
-                    If Words.Length > 2 Then Value.Value = Val(Words(2))
+                    SetVariable(Value, Words)
                     Container.SolveWanted = True
                 Else
-                    SetVariable(Container.FindVariable(Tag), Words)
+                    SetVariable(Container.FindVariable(Tag).Variable, Words)
                     Unit.VariableChanged(Container.FindVariable(Tag))
                 End If
             Case "press"
@@ -83,8 +82,7 @@ Public Module Host
     ''' A real takes one number (none erases it), a real flex the whole list, a text the rest of
     ''' the line.
     ''' </summary>
-    Private Sub SetVariable(Wrapper As InternalVariableWrapper, Words() As String)
-        Dim Variable As Object = Wrapper.Variable
+    Private Sub SetVariable(Variable As Object, Words() As String)
         If TypeOf Variable Is InternalRealVariable Then
             Variable.Erase()
             If Words.Length > 2 Then Variable.Value = Val(Words(2))
