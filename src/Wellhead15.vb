@@ -851,7 +851,7 @@ ErrorHandler:
     ''' <summary>
     ''' Copies an RF variable into RFVals, resized to the same length. Returns 1 when the variable
     ''' has no entries or, with CheckForEmpty set, when any entry is the -32767 blank marker;
-    ''' copying stops at the first blank. With no entries RFVals is left as it was.
+    ''' blanks are copied too. With no entries RFVals is left as it was.
     ''' </summary>
     Private Function GetRFArrayVals(ByRef RFVar As HYSYS.InternalRealFlexVariable,
                                       ByRef RFVals() As Double, CheckForEmpty As Boolean) As Short
@@ -868,10 +868,8 @@ ErrorHandler:
             For X = 0 To UB
                 If CheckForEmpty And Vals(X) = -32767 Then
                     LB = 1
-                    Exit For
-                Else
-                    RFVals(X) = Vals(X)
                 End If
+                RFVals(X) = Vals(X)
             Next X
         End If
         GetRFArrayVals = LB
@@ -899,7 +897,7 @@ ErrorHandler:
         Dim mRowTrack As Short = RowTrack.Value
 
         Dim i As Short
-        If ArraySize = 0 Then
+        If ArraySize <= 0 Then
             PresDataRF.SetBounds(0, 0, 0)
             FlowDataRF.SetBounds(0, 0, 0)
             'arrays left with ubound = -1
@@ -1183,10 +1181,12 @@ ErrorHandler:
                 Case 2
                     tempvals = IVFlowDataRF.Values
             End Select
-            If tempvals(0) <> -32767 Then
-                Range = tempvals(0)
-                minRange = tempvals(0)
-            End If
+            For RowX = UB To 0 Step -1
+                If tempvals(RowX) <> -32767 Then
+                    Range = tempvals(RowX)
+                    minRange = tempvals(RowX)
+                End If
+            Next
             For RowX = 1 To UB
                 If tempvals(RowX) <> -32767 Then
                     If tempvals(RowX) > Range Then
@@ -1244,10 +1244,12 @@ ErrorHandler:
             LB = LBound(PresDataRF.Values)
             UB = UBound(PresDataRF.Values)
             tempPresVals = PresDataRF.Values
-            If tempPresVals(0) <> -32767 Then
-                Range = tempPresVals(0)
-                minRange = tempPresVals(0)
-            End If
+            For RowX = UB To 0 Step -1
+                If tempPresVals(RowX) <> -32767 Then
+                    Range = tempPresVals(RowX)
+                    minRange = tempPresVals(RowX)
+                End If
+            Next
             For RowX = 1 To UB
                 If tempPresVals(RowX) <> -32767 Then
                     If tempPresVals(RowX) > Range Then

@@ -235,5 +235,8 @@ Public Class Wellhead15Tests
         Dim Pairs = Vals("PresDataRF").Zip(Vals("MoleFlowDataRF")).OrderBy(Function(Pair) Pair.First)
         Assert.Equal({(60.0, 30.0), (80.0, 20.0), (100.0, 10.0)}, Pairs)
         Assert.Equal("Mole Flow", Host.Container.Plots("ThePlot").AxisLabels(HAxisType_enum.hatXAxis))
+        Run("set PresDataRF 100 80 60", "set MoleFlowDataRF 30 -32767 10", "set FlowTypeEnum 1")
+        Assert.Equal({30.0, -32767.0, 10.0}, Vals("MassFlowDataRF"))
+        Assert.Equal({100.0, 80.0, 60.0}, Vals("PresDataRF"))
     End Sub
 End Class
