@@ -232,7 +232,7 @@ ErrorHandler:
                     ' Single-element arrays because Interpolate works on arrays of points.
                     Dim myFlowVal(0), myPresVal(0) As Double
                     Dim OPVals(1) As Double
-                    myPresVal(0) = -32767
+                    myPresVal(0) = HEMPTY
                     If Not FlowSpecified Then
                         '----------------------------------------------------------------------------------------------------------
                         'Calc Forwards
@@ -338,8 +338,8 @@ ErrorHandler:
                                 OPVals(0) = myPresVal(0)
                                 OPVals(1) = myPresVal(0)
                             Else
-                                OPVals(0) = -32767
-                                OPVals(1) = -32767
+                                OPVals(0) = HEMPTY
+                                OPVals(1) = HEMPTY
                             End If
                             PresOP.Values = OPVals
                             ' Same limit check as the forward branch, against the flows sorted
@@ -786,7 +786,7 @@ ErrorHandler:
         Dim ArraySize As Short = UBound(PresArray)
         Dim mRowTrack As Short = RowTrack.Value
 
-        If mRowTrack = -32767 Then
+        If mRowTrack = HEMPTY Then
             mRowTrack = 0
         ElseIf mRowTrack > ArraySize Then
             mRowTrack = ArraySize
@@ -808,8 +808,8 @@ ErrorHandler:
                 PresArray(i + 1) = PresArray(i)
                 FlowArray(i + 1) = FlowArray(i)
             Next i
-            PresArray(mRowTrack + 1) = -32767
-            FlowArray(mRowTrack + 1) = -32767
+            PresArray(mRowTrack + 1) = HEMPTY
+            FlowArray(mRowTrack + 1) = HEMPTY
             PresDataRF.SetBounds(ArraySize + 2, 0, 0)
             FlowDataRF.SetBounds(ArraySize + 2, 0, 0)
             PresDataRF.Values = PresArray
@@ -866,7 +866,7 @@ ErrorHandler:
         Else
             ReDim RFVals(UB)
             For X = 0 To UB
-                If CheckForEmpty And Vals(X) = -32767 Then
+                If CheckForEmpty And Vals(X) = HEMPTY Then
                     LB = 1
                 End If
                 RFVals(X) = Vals(X)
@@ -1182,13 +1182,13 @@ ErrorHandler:
                     tempvals = IVFlowDataRF.Values
             End Select
             For RowX = UB To 0 Step -1
-                If tempvals(RowX) <> -32767 Then
+                If tempvals(RowX) <> HEMPTY Then
                     Range = tempvals(RowX)
                     minRange = tempvals(RowX)
                 End If
             Next
             For RowX = 1 To UB
-                If tempvals(RowX) <> -32767 Then
+                If tempvals(RowX) <> HEMPTY Then
                     If tempvals(RowX) > Range Then
                         Range = tempvals(RowX)
                     End If
@@ -1245,13 +1245,13 @@ ErrorHandler:
             UB = UBound(PresDataRF.Values)
             tempPresVals = PresDataRF.Values
             For RowX = UB To 0 Step -1
-                If tempPresVals(RowX) <> -32767 Then
+                If tempPresVals(RowX) <> HEMPTY Then
                     Range = tempPresVals(RowX)
                     minRange = tempPresVals(RowX)
                 End If
             Next
             For RowX = 1 To UB
-                If tempPresVals(RowX) <> -32767 Then
+                If tempPresVals(RowX) <> HEMPTY Then
                     If tempPresVals(RowX) > Range Then
                         Range = tempPresVals(RowX)
                     End If
