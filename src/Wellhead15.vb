@@ -115,9 +115,9 @@ Partial Public Class Wellhead15
 
         ' Defaults apply only to a new operation; a recalled case keeps its stored values.
         If Not IsRecalling Then
-            ' Flow type 2 is ideal liquid volume flow, so the one-row starting table uses the
-            ' pressure and IV flow columns.
-            FlowTypeEnum.Value = 2
+            ' The flow type starts as ideal liquid volume flow, so the one-row starting table uses
+            ' the pressure and IV flow columns.
+            FlowTypeEnum.Value = FTIDV
             PresDataRF.SetBounds(1, 0, 0)
             IVFlowDataRF.SetBounds(1, 0, 0)
             ShowInterpolationLineEnum.Value = 1
@@ -183,7 +183,7 @@ ErrorHandler:
                 ' The flow of the selected type is copied across the unit. When both streams have
                 ' it, the feed value wins and overwrites the product.
                 Select Case iFlowType
-                    Case 0
+                    Case FTMOLE
                         If FeedStream.MolarFlow.IsKnown Then
                             ProdStream.MolarFlow.Erase()
                             ProdStream.MolarFlow.Calculate(FeedStream.MolarFlow.Value)
@@ -193,7 +193,7 @@ ErrorHandler:
                             FeedStream.MolarFlow.Calculate(ProdStream.MolarFlow.Value)
                             FlowSpecified = True
                         End If
-                    Case 1
+                    Case FTMASS
                         If FeedStream.MassFlow.IsKnown Then
                             ProdStream.MassFlow.Erase()
                             ProdStream.MassFlow.Calculate(FeedStream.MassFlow.Value)
@@ -203,7 +203,7 @@ ErrorHandler:
                             FeedStream.MassFlow.Calculate(ProdStream.MassFlow.Value)
                             FlowSpecified = True
                         End If
-                    Case 2
+                    Case FTIDV
                         If FeedStream.IdealLiquidVolumeFlow.IsKnown Then
                             ProdStream.IdealLiquidVolumeFlow.Erase()
                             ProdStream.IdealLiquidVolumeFlow.Calculate(FeedStream.IdealLiquidVolumeFlow.Value)
@@ -268,17 +268,17 @@ ErrorHandler:
                             OPVals(0) = myPresVal(0)
                             OPVals(1) = myPresVal(0)
                             Select Case iFlowType
-                                Case 0
+                                Case FTMOLE
                                     FeedStream.MolarFlow.Calculate(myPresVal(0))
                                     ProdStream.MolarFlow.Calculate(myPresVal(0))
                                     MoleFlowOP.SetBounds(2, 0, 0)
                                     MoleFlowOP.Values = OPVals
-                                Case 1
+                                Case FTMASS
                                     FeedStream.MassFlow.Calculate(myPresVal(0))
                                     ProdStream.MassFlow.Calculate(myPresVal(0))
                                     MassFlowOP.SetBounds(2, 0, 0)
                                     MassFlowOP.Values = OPVals
-                                Case 2
+                                Case FTIDV
                                     FeedStream.IdealLiquidVolumeFlow.Calculate(myPresVal(0))
                                     ProdStream.IdealLiquidVolumeFlow.Calculate(myPresVal(0))
                                     IVFlowOP.SetBounds(2, 0, 0)
@@ -302,20 +302,20 @@ ErrorHandler:
                         '----------------------------------------------------------------------------------------------------------
                         'Calc Backwards
                         Select Case iFlowType
-                            Case 0
+                            Case FTMOLE
                                 ' Feed flow is preferred when both streams have one.
                                 If FeedStream.MolarFlow.IsKnown Then myFlowVal(0) = FeedStream.MolarFlow.Value Else myFlowVal(0) = ProdStream.MolarFlow.Value
                                 MoleFlowOP.SetBounds(2, 0, 0)
                                 OPVals(0) = myFlowVal(0)
                                 OPVals(1) = myFlowVal(0)
                                 MoleFlowOP.Values = OPVals
-                            Case 1
+                            Case FTMASS
                                 If FeedStream.MassFlow.IsKnown Then myFlowVal(0) = FeedStream.MassFlow.Value Else myFlowVal(0) = ProdStream.MassFlow.Value
                                 MassFlowOP.SetBounds(2, 0, 0)
                                 OPVals(0) = myFlowVal(0)
                                 OPVals(1) = myFlowVal(0)
                                 MassFlowOP.Values = OPVals
-                            Case 2
+                            Case FTIDV
                                 If FeedStream.IdealLiquidVolumeFlow.IsKnown Then myFlowVal(0) = FeedStream.IdealLiquidVolumeFlow.Value Else myFlowVal(0) = ProdStream.IdealLiquidVolumeFlow.Value
                                 IVFlowOP.SetBounds(2, 0, 0)
                                 OPVals(0) = myFlowVal(0)
@@ -562,11 +562,11 @@ ErrorHandler:
         Dim myLB As Short = 0
 
         Select Case FlowTypeEnum.Value
-            Case 0
+            Case FTMOLE
                 myLB = GetRFArrayVals(MoleFlowDataRF, FlowVals, False)
-            Case 1
+            Case FTMASS
                 myLB = GetRFArrayVals(MassFlowDataRF, FlowVals, False)
-            Case 2
+            Case FTIDV
                 myLB = GetRFArrayVals(IVFlowDataRF, FlowVals, False)
         End Select
         myLB = myLB + GetRFArrayVals(PresDataRF, PresVals, False)
@@ -577,11 +577,11 @@ ErrorHandler:
         End If
         PresDataRF.Values = PresVals
         Select Case FlowTypeEnum.Value
-            Case 0
+            Case FTMOLE
                 MoleFlowDataRF.Values = FlowVals
-            Case 1
+            Case FTMASS
                 MassFlowDataRF.Values = FlowVals
-            Case 2
+            Case FTIDV
                 IVFlowDataRF.Values = FlowVals
         End Select
     End Sub
@@ -597,11 +597,11 @@ ErrorHandler:
 
         Dim myLB As Short = 0
         Select Case FlowTypeEnum.Value
-            Case 0
+            Case FTMOLE
                 myLB = GetRFArrayVals(MoleFlowDataRF, FlowVals, True)
-            Case 1
+            Case FTMASS
                 myLB = GetRFArrayVals(MassFlowDataRF, FlowVals, True)
-            Case 2
+            Case FTIDV
                 myLB = GetRFArrayVals(IVFlowDataRF, FlowVals, True)
         End Select
         myLB = myLB + GetRFArrayVals(PresDataRF, PresVals, True)
@@ -677,7 +677,7 @@ ErrorHandler:
             PresOffsetCurve.Values = tempvals
             'Flow
             Select Case FlowTypeEnum.Value
-                Case 0
+                Case FTMOLE
                     MoleFlowOffsetCurve.SetBounds(UBound(MoleFlowDataRF.Values) + 1, 0, 0)
                     LB = LBound(MoleFlowDataRF.Values)
                     UB = UBound(MoleFlowDataRF.Values)
@@ -689,7 +689,7 @@ ErrorHandler:
                         Next
                     End If
                     MoleFlowOffsetCurve.Values = tempvals
-                Case 1
+                Case FTMASS
                     MassFlowOffsetCurve.SetBounds(UBound(MassFlowDataRF.Values) + 1, 0, 0)
                     LB = LBound(MassFlowDataRF.Values)
                     UB = UBound(MassFlowDataRF.Values)
@@ -701,7 +701,7 @@ ErrorHandler:
                         Next
                     End If
                     MassFlowOffsetCurve.Values = tempvals
-                Case 2
+                Case FTIDV
                     IVFlowOffsetCurve.SetBounds(UBound(IVFlowDataRF.Values) + 1, 0, 0)
                     LB = LBound(IVFlowDataRF.Values)
                     UB = UBound(IVFlowDataRF.Values)
@@ -718,11 +718,11 @@ ErrorHandler:
             ' With no offset or multiplier the offset curves shrink to a single entry.
             PresOffsetCurve.SetBounds(1, 0, 0)
             Select Case FlowTypeEnum.Value
-                Case 0
+                Case FTMOLE
                     MoleFlowOffsetCurve.SetBounds(1, 0, 0)
-                Case 1
+                Case FTMASS
                     MassFlowOffsetCurve.SetBounds(1, 0, 0)
-                Case 2
+                Case FTIDV
                     IVFlowOffsetCurve.SetBounds(1, 0, 0)
             End Select
         End If
@@ -773,11 +773,11 @@ ErrorHandler:
     Private Sub AddRow()
         Dim FlowDataRF As HYSYS.InternalRealFlexVariable = Nothing
         Select Case FlowTypeEnum.Value
-            Case 0
+            Case FTMOLE
                 FlowDataRF = MoleFlowDataRF
-            Case 1
+            Case FTMASS
                 FlowDataRF = MassFlowDataRF
-            Case 2
+            Case FTIDV
                 FlowDataRF = IVFlowDataRF
         End Select
 
@@ -829,17 +829,17 @@ ErrorHandler:
         Dim Size As Short = UBound(CType(PresDataRF.Values, Double()))
 
         Select Case FlowTypeEnum.Value
-            Case 0
+            Case FTMOLE
                 MoleFlowDataRF.SetBounds(Size + 1, 0, 0)
                 MoleFlowDataRF.Values = FlowVals
                 MassFlowDataRF.Erase()
                 IVFlowDataRF.Erase()
-            Case 1
+            Case FTMASS
                 MoleFlowDataRF.Erase()
                 MassFlowDataRF.SetBounds(Size + 1, 0, 0)
                 MassFlowDataRF.Values = FlowVals
                 IVFlowDataRF.Erase()
-            Case 2
+            Case FTIDV
                 MoleFlowDataRF.Erase()
                 MassFlowDataRF.Erase()
                 IVFlowDataRF.SetBounds(Size + 1, 0, 0)
@@ -883,11 +883,11 @@ ErrorHandler:
     Private Sub DeleteRow()
         Dim FlowDataRF As HYSYS.InternalRealFlexVariable = Nothing
         Select Case FlowTypeEnum.Value
-            Case 0
+            Case FTMOLE
                 FlowDataRF = MoleFlowDataRF
-            Case 1
+            Case FTMASS
                 FlowDataRF = MassFlowDataRF
-            Case 2
+            Case FTIDV
                 FlowDataRF = IVFlowDataRF
         End Select
 
@@ -973,19 +973,19 @@ ErrorHandler:
                 .SetDataSetPointSymbolShow(4, False)
                 'Setup Correct Flow Rate Values
                 Select Case FlowTypeEnum.Value
-                    Case 0
+                    Case FTMOLE
                         .SetAxisLabelData(HYSYS.HAxisType_enum.hatXAxis, "Mole Flow")
                         .SetDataSetXData(1, MoleFlowDataRF)
                         .SetDataSetXData(2, MoleFlowDataBFRF)
                         .SetDataSetXData(3, MoleFlowOP)
                         .SetDataSetXData(4, MoleFlowOffsetCurve)
-                    Case 1
+                    Case FTMASS
                         .SetAxisLabelData(HYSYS.HAxisType_enum.hatXAxis, "Mass Flow")
                         .SetDataSetXData(1, MassFlowDataRF)
                         .SetDataSetXData(2, MassFlowDataBFRF)
                         .SetDataSetXData(3, MassFlowOP)
                         .SetDataSetXData(4, MassFlowOffsetCurve)
-                    Case 2
+                    Case FTIDV
                         .SetAxisLabelData(HYSYS.HAxisType_enum.hatXAxis, "Liquid Volume Flow")
                         .SetDataSetXData(1, IVFlowDataRF)
                         .SetDataSetXData(2, IVFlowDataBFRF)
@@ -1101,13 +1101,13 @@ ErrorHandler:
             PresDataBFRF.SetBounds(num, 0, 0)
             PresDataBFRF.Values = NewPresVals
             Select Case FlowTypeEnum.Value
-                Case 0
+                Case FTMOLE
                     MoleFlowDataBFRF.SetBounds(num, 0, 0)
                     MoleFlowDataBFRF.Values = NewFlowVals
-                Case 1
+                Case FTMASS
                     MassFlowDataBFRF.SetBounds(num, 0, 0)
                     MassFlowDataBFRF.Values = NewFlowVals
-                Case 2
+                Case FTIDV
                     IVFlowDataBFRF.SetBounds(num, 0, 0)
                     IVFlowDataBFRF.Values = NewFlowVals
             End Select
@@ -1174,11 +1174,11 @@ ErrorHandler:
             UB = UBound(PresDataRF.Values)
             'Determine Max and Min Values
             Select Case FlowTypeEnum.Value
-                Case 0
+                Case FTMOLE
                     tempvals = MoleFlowDataRF.Values
-                Case 1
+                Case FTMASS
                     tempvals = MassFlowDataRF.Values
-                Case 2
+                Case FTIDV
                     tempvals = IVFlowDataRF.Values
             End Select
             For RowX = UB To 0 Step -1
@@ -1203,13 +1203,13 @@ ErrorHandler:
             tempPresVals = PresDataRF.Values
             'Now Set Temp Vals.
             Select Case FlowTypeEnum.Value
-                Case 0
+                Case FTMOLE
                     MoleFlowDataRF.SetBounds(UB, 0, 0)
                     tempvals = MoleFlowDataRF.Values    'Should have Flow Vals in before
-                Case 1
+                Case FTMASS
                     MassFlowDataRF.SetBounds(UB, 0, 0)
                     tempvals = MassFlowDataRF.Values    'Should have Flow Vals in before
-                Case 2
+                Case FTIDV
                     IVFlowDataRF.SetBounds(UB, 0, 0)
                     tempvals = IVFlowDataRF.Values    'Should have Flow Vals in before
             End Select
@@ -1232,11 +1232,11 @@ ErrorHandler:
             Next RowX
             PresDataRF.Values = tempPresVals
             Select Case FlowTypeEnum.Value
-                Case 0
+                Case FTMOLE
                     MoleFlowDataRF.Values = tempvals
-                Case 1
+                Case FTMASS
                     MassFlowDataRF.Values = tempvals
-                Case 2
+                Case FTIDV
                     IVFlowDataRF.Values = tempvals
             End Select
         Else
@@ -1265,13 +1265,13 @@ ErrorHandler:
             PresDataRF.SetBounds(UB, 0, 0)
             tempPresVals = PresDataRF.Values
             Select Case FlowTypeEnum.Value
-                Case 0
+                Case FTMOLE
                     MoleFlowDataRF.SetBounds(UB, 0, 0)
                     tempvals = MoleFlowDataRF.Values   'Should have Flow Vals in before
-                Case 1
+                Case FTMASS
                     MassFlowDataRF.SetBounds(UB, 0, 0)
                     tempvals = MassFlowDataRF.Values   'Should have Flow Vals in before
-                Case 2
+                Case FTIDV
                     IVFlowDataRF.SetBounds(UB, 0, 0)
                     tempvals = IVFlowDataRF.Values   'Should have Flow Vals in before
             End Select
@@ -1286,11 +1286,11 @@ ErrorHandler:
             Next RowX
             PresDataRF.Values = tempPresVals
             Select Case FlowTypeEnum.Value
-                Case 0
+                Case FTMOLE
                     MoleFlowDataRF.Values = tempvals
-                Case 1
+                Case FTMASS
                     MassFlowDataRF.Values = tempvals
-                Case 2
+                Case FTIDV
                     IVFlowDataRF.Values = tempvals
             End Select
         End If
