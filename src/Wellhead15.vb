@@ -826,7 +826,7 @@ ErrorHandler:
     ''' </summary>
     Private Sub SwitchFlowType()
         'This will erase the FlowTypeEnum RF and set current values
-        Dim Size As Short = UBound(CType(PresDataRF.Values, Double()))
+        Dim Size As Short = UBound(PresDataRF.Values)
 
         Select Case FlowTypeEnum.Value
             Case FTMOLE
@@ -1066,7 +1066,7 @@ ErrorHandler:
                     myFlow = NewFlowVals(iPt)
                     'Calculate Polynomial about myFlow
                     myPoint = 0
-                    For iOrd = 0 To CInt(PolyDegree.Value)
+                    For iOrd = 0 To PolyDegree.Value
                         ' The coefficient index equals the power, so PolyCoeffs must hold
                         ' PolyDegree + 1 entries: pressure = c0 + c1*Q + c2*Q^2 + ..., clipped at
                         ' 0 below.
@@ -1086,7 +1086,7 @@ ErrorHandler:
                     myPoint = NewPresVals(iPt)
                     'Calculate Polynomial about myPoint
                     myFlow = 0
-                    For iOrd = 0 To CInt(PolyDegree.Value)
+                    For iOrd = 0 To PolyDegree.Value
                         ' Here flow is the polynomial in pressure, with no clipping.
                         myFlow = myFlow + PolyCoeffs.Values(iOrd) * Math.Pow(myPoint, iOrd)
                     Next
