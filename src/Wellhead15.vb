@@ -451,13 +451,10 @@ ErrorHandler:
             Errors(7).Current = False
         End If
 
-        Dim FoundError As Boolean = False
-
         For X = LBound(Errors) To UBound(Errors)
             With Errors(X)
                 If .Current Then
                     hyStatus.AddStatusCondition(.Level, .ID, .Description)
-                    FoundError = True
                 End If
             End With
         Next
@@ -559,17 +556,16 @@ ErrorHandler:
         'SortBy 1 is Flow, 2 is Pressure
         Dim FlowVals() As Double = Nothing
         Dim PresVals() As Double = Nothing
-        Dim myLB As Short = 0
 
         Select Case FlowTypeEnum.Value
             Case FTMOLE
-                myLB = GetRFArrayVals(MoleFlowDataRF, FlowVals, False)
+                GetRFArrayVals(MoleFlowDataRF, FlowVals, False)
             Case FTMASS
-                myLB = GetRFArrayVals(MassFlowDataRF, FlowVals, False)
+                GetRFArrayVals(MassFlowDataRF, FlowVals, False)
             Case FTIDV
-                myLB = GetRFArrayVals(IVFlowDataRF, FlowVals, False)
+                GetRFArrayVals(IVFlowDataRF, FlowVals, False)
         End Select
-        myLB = myLB + GetRFArrayVals(PresDataRF, PresVals, False)
+        GetRFArrayVals(PresDataRF, PresVals, False)
         If SortBy = 1 Then
             Sort(FlowVals, PresVals)
         Else
@@ -734,12 +730,10 @@ ErrorHandler:
     ''' </summary>
     Private Function CheckInputs() As Short
         Dim AllInputsOK As Boolean = True
-        Dim GoOK As Boolean = False
 
         If FeedStream Is Nothing Then
             Errors(0).Current = True
             AllInputsOK = False
-            GoOK = True
         Else
             Errors(0).Current = False
         End If
@@ -747,7 +741,6 @@ ErrorHandler:
         If ProdStream Is Nothing Then
             Errors(1).Current = True
             AllInputsOK = False
-            GoOK = True
         Else
             Errors(1).Current = False
         End If
@@ -758,7 +751,7 @@ ErrorHandler:
             Errors(6).Current = False
         End If
 
-        If GoOK Then
+        If Not AllInputsOK Then
             CheckInputs = 1
         Else
             CheckInputs = 0
