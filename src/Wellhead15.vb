@@ -587,24 +587,24 @@ ErrorHandler:
     ''' needs-two-flows flags, rebuilds the fitted curve and redraws the offset curves.
     ''' </summary>
     Private Sub SetupPQDataArrays()
-        Dim i, LB, UB, LBBF As Short
+        Dim i, LB, UB, FlowChanges As Short
         Dim tempvals() As Double
         Dim tempval As Double
 
-        Dim myLB As Short = 0
+        Dim BadData As Short = 0
         Select Case FlowTypeEnum.Value
             Case FTMOLE
-                myLB = GetRFArrayVals(MoleFlowDataRF, FlowVals, True)
+                BadData = GetRFArrayVals(MoleFlowDataRF, FlowVals, True)
             Case FTMASS
-                myLB = GetRFArrayVals(MassFlowDataRF, FlowVals, True)
+                BadData = GetRFArrayVals(MassFlowDataRF, FlowVals, True)
             Case FTIDV
-                myLB = GetRFArrayVals(IVFlowDataRF, FlowVals, True)
+                BadData = GetRFArrayVals(IVFlowDataRF, FlowVals, True)
         End Select
-        myLB = myLB + GetRFArrayVals(PresDataRF, PresVals, True)
+        BadData = BadData + GetRFArrayVals(PresDataRF, PresVals, True)
 
         ' A nonzero result means a column is empty or has a blank row, so the data is marked
         ' incomplete and the fitted curves are cleared.
-        If myLB Then
+        If BadData Then
             Errors(4).Current = True
             PresDataBFRF.Erase()
             MoleFlowDataBFRF.Erase()
@@ -615,27 +615,27 @@ ErrorHandler:
         End If
 
         Errors(5).Current = False
-        If myLB = 0 Then
+        If BadData = 0 Then
             ' Fewer than two rows in either column cannot define an interpolation.
             If UBound(FlowVals) < 1 Or UBound(PresVals) < 1 Then
-                myLB = 1
+                BadData = 1
             Else
                 Sort(FlowVals, PresVals)
-                LBBF = 0
+                FlowChanges = 0
                 ' After sorting by flow, this counts changes between neighbours, so at least two
                 ' distinct flows are needed. Flows of 10, 10 and 10 give a count of 0 and raise
                 ' the needs-2-flows error.
                 For i = LBound(FlowVals) + 1 To UBound(FlowVals)
                     If FlowVals(i) <> FlowVals(i - 1) Then
-                        LBBF = LBBF + 1
+                        FlowChanges = FlowChanges + 1
                     End If
                 Next i
-                If LBBF < 1 Then
-                    myLB = 1
+                If FlowChanges < 1 Then
+                    BadData = 1
                 End If
             End If
 
-            If myLB Then
+            If BadData Then
                 Errors(5).Current = True
                 PresDataBFRF.Erase()
                 MoleFlowDataBFRF.Erase()
@@ -848,24 +848,24 @@ ErrorHandler:
     ''' </summary>
     Private Function GetRFArrayVals(ByRef RFVar As HYSYS.InternalRealFlexVariable,
                                       ByRef RFVals() As Double, CheckForEmpty As Boolean) As Short
-        Dim LB As Short = 0
+        Dim Incomplete As Short = 0
         Dim Vals() As Double = RFVar.Values
         Dim X As Short
 
         Dim UB As Short = UBound(Vals)
 
         If UB = -1 Then
-            LB = 1
+            Incomplete = 1
         Else
             ReDim RFVals(UB)
             For X = 0 To UB
                 If CheckForEmpty And Vals(X) = HEMPTY Then
-                    LB = 1
+                    Incomplete = 1
                 End If
                 RFVals(X) = Vals(X)
             Next X
         End If
-        GetRFArrayVals = LB
+        GetRFArrayVals = Incomplete
     End Function
 
     ''' <summary>
@@ -1010,7 +1010,7 @@ ErrorHandler:
         num = ((UB - LB) + 1) * 5
 
         Dim iLine As Integer
-        Dim MinVal, MaxVal, step1 As Double
+        Dim MinVal, MaxVal, StepSize As Double
         Dim NewFlowVals(num - 1) As Double
         Dim NewPresVals(num - 1) As Double
 
@@ -1025,14 +1025,14 @@ ErrorHandler:
             MinVal = PresVals(LB)
             MaxVal = PresVals(UB)
         End If
-        step1 = (MaxVal - MinVal) / (num - 1)
+        StepSize = (MaxVal - MinVal) / (num - 1)
         If ShowInterpolationLineType = 1 Or ShowInterpolationLineType = 3 And RegressType.Value = 0 Then
             For iLine = 0 To num - 1
-                NewFlowVals(iLine) = MinVal + (iLine * step1)
+                NewFlowVals(iLine) = MinVal + (iLine * StepSize)
             Next
         Else
             For iLine = 0 To num - 1
-                NewPresVals(iLine) = MinVal + (iLine * step1)
+                NewPresVals(iLine) = MinVal + (iLine * StepSize)
             Next
         End If
 
@@ -1041,13 +1041,13 @@ ErrorHandler:
         MassFlowDataBFRF.Erase()
         IVFlowDataBFRF.Erase()
 
-        Dim LBBF As Short
+        Dim InterpResult As Short
         ' Mode 1 interpolates pressure at evenly spaced flows; mode 2 interpolates flow at evenly
         ' spaced pressures.
         If ShowInterpolationLineType = 1 Then
-            LBBF = modInterpolate.Interpolate(FlowVals, PresVals, NewFlowVals, NewPresVals) 'Returns nonzero if there are fewer than two distinct X
+            InterpResult = modInterpolate.Interpolate(FlowVals, PresVals, NewFlowVals, NewPresVals) 'Returns nonzero if there are fewer than two distinct X
         ElseIf ShowInterpolationLineType = 2 Then
-            LBBF = modInterpolate.Interpolate(PresVals, FlowVals, NewPresVals, NewFlowVals)
+            InterpResult = modInterpolate.Interpolate(PresVals, FlowVals, NewPresVals, NewFlowVals)
         Else
             'ShowInterp = 3, so either probit or polynomial
             Dim iPt, iOrd As Integer
@@ -1088,9 +1088,9 @@ ErrorHandler:
                 Next
             End If
             ' The polynomial paths have no failure code, so in mode 3 the curve is always written.
-            LBBF = 0
+            InterpResult = 0
         End If
-        If LBBF = 0 Then
+        If InterpResult = 0 Then
             PresDataBFRF.SetBounds(num, 0, 0)
             PresDataBFRF.Values = NewPresVals
             Select Case FlowTypeEnum.Value
